@@ -79,15 +79,14 @@ Class MainWindow
     End Sub
 
     Private Sub SaveButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles SaveButton.Click
-        ' Setting Text raises SearchBox_TextChanged when the box was not already empty, so Search
-        ' runs on the table before Update below.
-        SearchBox.Text = "" 'Clears the search box when the user changes the code, meaning failures now won't lead to data loss
-
         Try
             If DatabaseDataSet.HasChanges() Then
                 DatabaseDataSetTableTableAdapter.Update(DatabaseDataSet)
                 DatabaseDataSetTableTableAdapter.Fill(DatabaseDataSet.Table)
             End If
+            ' Setting Text raises SearchBox_TextChanged when the box was not already empty, and Search
+            ' reloads the table, so it runs only once the changes are written.
+            SearchBox.Text = "" 'Clears the search box when the user changes the code, meaning failures now won't lead to data loss
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
