@@ -9,7 +9,7 @@ Public Class TableTableAdapterTests
         System.IO.Directory.CreateDirectory(Folder)
         ' Pooled connections keep the file of the earlier DataDirectory.
         Microsoft.Data.Sqlite.SqliteConnection.ClearAllPools()
-        AppDomain.CurrentDomain.SetData("DataDirectory", Folder & System.IO.Path.DirectorySeparatorChar)
+        AppDomain.CurrentDomain.SetData("DataDirectory", Folder)
     End Sub
 
     ' Loads the records as Window_Loaded does.
