@@ -9,7 +9,7 @@ Class MainWindow
     Private Sub UpdateRecordView()
         ' CurrentPosition is zero-based: the first of 5 rows shows "Record 1 Of 5", and an empty
         ' view (position -1) shows "Record 0 Of 0".
-        RecordViewLabel.Content = String.Format("You Are Viewing Record {0} Of {1}", CStr(TableViewSource.View.CurrentPosition + 1), CStr(DatabaseDataSet.Table.Count()))
+        RecordViewLabel.Content = String.Format("You Are Viewing Record {0} Of {1}", TableViewSource.View.CurrentPosition + 1, DatabaseDataSet.Table.Count())
     End Sub
 
     Private Sub Window_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
