@@ -121,14 +121,13 @@ Class MainWindow
         RichTextBox1.AppendText(String.Format("{7}{1}{1}{5}{1}{1}{6}{1}{1}{0}{1}{1}{2}{1}{1}{3}{1}{1}{4}", "● ● ● ● ● NOTES ● ● ● ● ●", vbNewLine, NotesTextBox.Text, "● ● ● ● ● CODE ● ● ● ● ●", CodeTextBox.Text, NameTextBox.Text, DescriptionTextBox.Text, "● ● ● ● ● CodeSaviour Code Print ● ● ● ● ●"))
         Dim dialog As New System.Windows.Controls.PrintDialog()
         If dialog.ShowDialog() = True Then
-            Dim fd As System.Windows.Documents.FlowDocument = RichTextBox1.Document()
-            fd.PageWidth = dialog.PrintableAreaWidth()
-            fd.PageHeight() = dialog.PrintableAreaHeight
+            Dim fd As System.Windows.Documents.FlowDocument = RichTextBox1.Document
+            fd.PageWidth = dialog.PrintableAreaWidth
+            fd.PageHeight = dialog.PrintableAreaHeight
             ' A column as wide as the page keeps the printout in a single column.
-            fd.ColumnWidth = RichTextBox1.Document.PageWidth()
+            fd.ColumnWidth = RichTextBox1.Document.PageWidth
             fd.PagePadding = New System.Windows.Thickness(30, 50, 20, 30)
             fd.LineHeight = 1
-            fd = Nothing
             dialog.PrintDocument(CType(RichTextBox1.Document, System.Windows.Documents.IDocumentPaginatorSource).DocumentPaginator, "CodeSaviour Printout")
         End If
         ' The text is cleared even if printing is cancelled, so the next print does not append to
